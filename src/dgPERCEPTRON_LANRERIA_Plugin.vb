@@ -726,7 +726,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
 
                             ' Every sample references this same header list instance.
                             SampleArray(arraycounter).S_LIST_AUX_HEADERS = arPERCEP_DATA_FEATURE_HEADERS
-                            SampleArray(arraycounter).S_LIST_AUX_VALUES = arValueList
+                            SampleArray(arraycounter).S_LIST_AUX_VALUES = New ArrayList(arValueList)
 
                             ' Statuses -2 to -4 from validation skip the database and CSV exports.
                             ' temp_id 0, from a passed or skipped validation, goes on to export.
