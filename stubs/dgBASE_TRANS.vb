@@ -8,7 +8,7 @@ Namespace dgBASE_TRANS
         Protected LogFile As String
         Protected ConnString As String
         Protected _strOrigFileName As String
-        Protected _HeaderRec As Dcs_DataPullSessionInfo.HEADERTYPE
+        Protected _HeaderRec As New Dcs_DataPullSessionInfo.HEADERTYPE
         Protected _Sessionid As Long
         Protected _ValidationRule_ID As Integer
         ''' <summary>
