@@ -8,7 +8,8 @@ Public Class TranslateTests
     Private Const Header As String = "FIXTURE|GAUGE ID|DAY|MO|YR|HR|MIN|SEC|LINE|SHIFT|MODEL|COLOR|OPNO|PARTNO|SERNO|LOTNO|STATUS|"
     Private ReadOnly tempDir As String = Directory.CreateTempSubdirectory("perceptron").FullName
     Private ReadOnly logFile As String = Path.Combine(tempDir, "dcs.log")
-    Private ReadOnly connString As String = "Data Source=" & Path.Combine(tempDir, "dcs.db")
+    Private ReadOnly dbFile As String = Path.Combine(tempDir, "dcs.db")
+    Private ReadOnly connString As String = "Data Source=" & dbFile
 
     Public Sub Dispose() Implements IDisposable.Dispose
         SqliteConnection.ClearAllPools()
@@ -51,11 +52,6 @@ Public Class TranslateTests
         Using conn As New SqliteConnection(connString)
             conn.Open()
             Using cmd As SqliteCommand = conn.CreateCommand()
-                cmd.CommandText = "SELECT COUNT(*) FROM sqlite_master WHERE name = @table"
-                cmd.Parameters.AddWithValue("@table", "MEASDATA")
-                If CLng(cmd.ExecuteScalar()) = 0 Then
-                    Return rows
-                End If
                 cmd.CommandText = "SELECT LoadType, SequenceNumber, MeasName, MeasDir, Actual, Nominal FROM MEASDATA ORDER BY rowid"
                 Using reader As SqliteDataReader = cmd.ExecuteReader()
                     Do While reader.Read()
@@ -118,7 +114,7 @@ Public Class TranslateTests
         Assert.Equal(-2, Translate(file, 0, 1, other, samples))
         Assert.Equal({-2, -2}, samples.Select(Function(s) s.Status))
         Assert.Equal(" SampleID: [JSN1] - Failed MeasName Validation.", samples(0).ReportSentMessage)
-        Assert.Empty(Stored())
+        Assert.False(IO.File.Exists(dbFile))
 
         ' Low proximity, from an actual 30 off or from an empty cell, fails with -3.
         file = WriteFile(Header & "A H1 X|A H1 Y", Row("JSN1", "10", "30|0.1"), Row("JSN2", "11", "|0.1"), Row("JSN3", "12", "0.1|0.1"))
