@@ -425,7 +425,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                 tempind3 = -1
                 'here's where the table begins
                 If Not srInputFile.EndOfStream Then
-                    Do While True
+                    Do While Not srInputFile.EndOfStream
                         TextChunk = srInputFile.ReadLine
                         'This skips the blank lines in between runs
                         If TextChunk.Trim.Length = 0 Then
