@@ -44,16 +44,15 @@ Module Program
             Using cmd As SqliteCommand = conn.CreateCommand()
                 cmd.CommandText = "SELECT COUNT(*) FROM sqlite_master WHERE name = @table"
                 cmd.Parameters.AddWithValue("@table", "MEASDATA")
-                If CLng(cmd.ExecuteScalar()) = 0 Then
-                    Return {Nothing}
+                If CLng(cmd.ExecuteScalar()) > 0 Then
+                    cmd.CommandText = "SELECT MeasName, MeasDir, Nominal, UpperLimit, LowerLimit FROM MEASDATA WHERE LoadType = @type ORDER BY rowid DESC"
+                    cmd.Parameters.AddWithValue("@type", "Nominal")
+                    Using reader As SqliteDataReader = cmd.ExecuteReader()
+                        Do While reader.Read()
+                            nominals.Add(New Dcs_DataPullSessionInfo.MEASTYPE With {.MeasName = reader.GetString(0), .MeasDir = reader.GetString(1), .nom = reader.GetDouble(2), .udl = reader.GetDouble(3), .ldl = reader.GetDouble(4)})
+                        Loop
+                    End Using
                 End If
-                cmd.CommandText = "SELECT MeasName, MeasDir, Nominal, UpperLimit, LowerLimit FROM MEASDATA WHERE LoadType = @type ORDER BY rowid DESC"
-                cmd.Parameters.AddWithValue("@type", "Nominal")
-                Using reader As SqliteDataReader = cmd.ExecuteReader()
-                    Do While reader.Read()
-                        nominals.Add(New Dcs_DataPullSessionInfo.MEASTYPE With {.MeasName = reader.GetString(0), .MeasDir = reader.GetString(1), .nom = reader.GetDouble(2), .udl = reader.GetDouble(3), .ldl = reader.GetDouble(4)})
-                    Loop
-                End Using
             End Using
         End Using
         If nominals.Count = 0 Then
