@@ -552,10 +552,11 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                     End If
                                 Next
                             Catch ex As Exception
-                                ' An error while reading this row's measurement cells is
-                                ' swallowed. Entries added before it are kept, and the row is
-                                ' still processed.
+                                ' An error while reading this row's measurement cells, such as
+                                ' a row shorter than the header, goes on to the outer handler,
+                                ' which marks this sample -9 and stops reading.
                                 tempSTR = Err.Description
+                                Throw
                             End Try
 
                             Dim tempx As Double = 0.0F
@@ -775,6 +776,12 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
             End Using
 
         Catch ex As Exception
+            ' An error before the first data row gets a sample of its own to carry it.
+            If arraycounter < 0 Then
+                arraycounter = 0
+                ReDim Preserve SampleArray(arraycounter)
+                SampleArray(arraycounter) = New Dcs_DataPullSession_ChildInfo
+            End If
             SampleArray(arraycounter).TranslationEndDateTime = Now
             SampleArray(arraycounter).LoadEndDateTime = Now
             SampleArray(arraycounter).Status = -9
@@ -785,8 +792,8 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
 
         ' boolnomreported stays False in this method. The accumulated log therefore replaces the
         ' last sample's ReportSentMessage, including any validation or read-error message set
-        ' above.
-        If boolnomreported Then
+        ' above. A file with no data rows has no sample to take it.
+        If boolnomreported Or arraycounter < 0 Then
         Else
             SampleArray(arraycounter).ReportSentMessage = LoggingSB.ToString
         End If

@@ -158,6 +158,23 @@ Public Class TranslateTests
         Assert.Equal({1, -9}, samples.Select(Function(s) s.Status))
         Assert.Contains("File could not be read", samples(1).ReportSentMessage)
 
+        ' So does a row shorter than the header, its sample left invalid.
+        file = WriteFile(Header & "A H1 X|A H1 Y", Row("JSN4", "13", "0.1|0.1"), Row("JSN5", "14", "0.1"), Row("JSN6", "15", "0.1|0.1"))
+        samples = Nothing
+        Translate(file, 0, 1, H1Reference, samples)
+        Assert.Equal({1, -9}, samples.Select(Function(s) s.Status))
+        Assert.Equal("Invalid", samples(1).FileFormatValidity)
+
+        ' A file that can't be opened gets one sample to carry the -9.
+        samples = Nothing
+        Translate(Path.Combine(tempDir, "missing.txt"), 0, 1, H1Reference, samples)
+        Assert.Equal(-9, Assert.Single(samples).Status)
+
+        ' A header and no data rows: no sample.
+        samples = Nothing
+        Assert.Equal(0, Translate(WriteFile(Header & "A H1 X"), 0, 1, H1Reference, samples))
+        Assert.Null(samples)
+
         ' Fewer than 8 aux columns: no sample.
         file = WriteFile("FIXTURE|GAUGE ID|DAY|MO|YR|HR|MIN|SEC|LINE|SHIFT|MODEL|COLOR|OPNO|PARTNO|SERNO|STATUS|A H1 X", Row("JSN1", "10", "0.1"))
         samples = Nothing
