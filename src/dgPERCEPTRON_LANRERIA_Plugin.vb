@@ -259,7 +259,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                     ' space marks the start of the measurement block. It is
                                     ' searched for only once and kept even if this line is not
                                     ' accepted as the header below.
-                                    If LastMeasNameHdr.Length > 0 AndAlso (LastMeasNameHdr(1) = " " And _
+                                    If LastMeasNameHdr.Length > 1 AndAlso (LastMeasNameHdr(1) = " " And _
                                         (LastMeasNameHdr(0) = "A" Or LastMeasNameHdr(0) = "B" Or LastMeasNameHdr(0) = "D")) Then
                                         ' MeasLabelStart is the column just before that block, and
                                         ' the aux loops stop one column before it. Example: with

@@ -65,8 +65,8 @@ Public Class TranslateTests
 
     <Fact>
     Public Sub ActualLoadStoresEachRowMadeAbsoluteAndLogsTheRun()
-        ' The blank line at the end is skipped without reading past the end of the file.
-        Dim file As String = WriteFile(Header & "A H1 X|A H1 Y", Row("JSN1", "10", "0.1|-0.2"), Row("JSN2", "11", "0.3|0.4"), "")
+        ' A one-character title line is passed over, and so is the blank line at the end.
+        Dim file As String = WriteFile("R|Perceptron", Header & "A H1 X|A H1 Y", Row("JSN1", "10", "0.1|-0.2"), Row("JSN2", "11", "0.3|0.4"), "")
         Dim samples() As Dcs_DataPullSession_ChildInfo = Nothing
 
         Assert.Equal(2, Translate(file, 0, 1, H1Reference, samples))
