@@ -493,12 +493,12 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                         newmeas.MeasName = objP.featname
                                         newmeas.MeasDir = "X"
                                         newmeas.actl = _cdbl(fields(objP.act_x), dblNULLVALUE)
-                                        newmeas.nom = _cdbl(fields(objP.nom_x), 0.0)
+                                        newmeas.nom = _cdbl(If(objP.nom_x > 0, fields(objP.nom_x), ""), 0.0)
                                         ' Limit columns are offsets from the nominal. Example:
                                         ' nominal 10, US 0.5 and LS -0.5 give udl 10.5 and ldl
                                         ' 9.5. A missing nominal or limit reads as 0.
-                                        newmeas.udl = newmeas.nom + _cdbl(fields(objP.usl_x), 0.0)
-                                        newmeas.ldl = newmeas.nom + _cdbl(fields(objP.lsl_x), 0.0)
+                                        newmeas.udl = newmeas.nom + _cdbl(If(objP.usl_x > 0, fields(objP.usl_x), ""), 0.0)
+                                        newmeas.ldl = newmeas.nom + _cdbl(If(objP.lsl_x > 0, fields(objP.lsl_x), ""), 0.0)
                                         newmeas.Index = permeasind
                                         sortedMeaslist.Add(newmeas)
                                     End If
@@ -508,9 +508,9 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                         newmeas.MeasName = objP.featname
                                         newmeas.MeasDir = "Y"
                                         newmeas.actl = _cdbl(fields(objP.act_y), dblNULLVALUE)
-                                        newmeas.nom = _cdbl(fields(objP.nom_y), 0.0)
-                                        newmeas.udl = newmeas.nom + _cdbl(fields(objP.usl_y), 0.0)
-                                        newmeas.ldl = newmeas.nom + _cdbl(fields(objP.lsl_y), 0.0)
+                                        newmeas.nom = _cdbl(If(objP.nom_y > 0, fields(objP.nom_y), ""), 0.0)
+                                        newmeas.udl = newmeas.nom + _cdbl(If(objP.usl_y > 0, fields(objP.usl_y), ""), 0.0)
+                                        newmeas.ldl = newmeas.nom + _cdbl(If(objP.lsl_y > 0, fields(objP.lsl_y), ""), 0.0)
                                         newmeas.Index = permeasind
                                         sortedMeaslist.Add(newmeas)
                                     End If
@@ -520,9 +520,9 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                         newmeas.MeasName = objP.featname
                                         newmeas.MeasDir = "Z"
                                         newmeas.actl = _cdbl(fields(objP.act_z), dblNULLVALUE)
-                                        newmeas.nom = _cdbl(fields(objP.nom_z), 0.0)
-                                        newmeas.udl = newmeas.nom + _cdbl(fields(objP.usl_z), 0.0)
-                                        newmeas.ldl = newmeas.nom + _cdbl(fields(objP.lsl_z), 0.0)
+                                        newmeas.nom = _cdbl(If(objP.nom_z > 0, fields(objP.nom_z), ""), 0.0)
+                                        newmeas.udl = newmeas.nom + _cdbl(If(objP.usl_z > 0, fields(objP.usl_z), ""), 0.0)
+                                        newmeas.ldl = newmeas.nom + _cdbl(If(objP.lsl_z > 0, fields(objP.lsl_z), ""), 0.0)
                                         newmeas.Index = permeasind
                                         sortedMeaslist.Add(newmeas)
                                     End If
@@ -532,9 +532,9 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                         newmeas.MeasName = objP.featname
                                         newmeas.MeasDir = "D"
                                         newmeas.actl = _cdbl(fields(objP.act_d), dblNULLVALUE)
-                                        newmeas.nom = _cdbl(fields(objP.nom_d), 0.0)
-                                        newmeas.udl = newmeas.nom + _cdbl(fields(objP.usl_d), 0.0)
-                                        newmeas.ldl = newmeas.nom + _cdbl(fields(objP.lsl_d), 0.0)
+                                        newmeas.nom = _cdbl(If(objP.nom_d > 0, fields(objP.nom_d), ""), 0.0)
+                                        newmeas.udl = newmeas.nom + _cdbl(If(objP.usl_d > 0, fields(objP.usl_d), ""), 0.0)
+                                        newmeas.ldl = newmeas.nom + _cdbl(If(objP.lsl_d > 0, fields(objP.lsl_d), ""), 0.0)
                                         newmeas.Index = permeasind
                                         sortedMeaslist.Add(newmeas)
                                     End If
@@ -544,9 +544,9 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                         newmeas.MeasName = objP.featname
                                         newmeas.MeasDir = "DIA"
                                         newmeas.actl = _cdbl(fields(objP.act_dia), dblNULLVALUE)
-                                        newmeas.nom = _cdbl(fields(objP.nom_dia), 0.0)
-                                        newmeas.udl = newmeas.nom + _cdbl(fields(objP.usl_dia), 0.0)
-                                        newmeas.ldl = newmeas.nom + _cdbl(fields(objP.lsl_dia), 0.0)
+                                        newmeas.nom = _cdbl(If(objP.nom_dia > 0, fields(objP.nom_dia), ""), 0.0)
+                                        newmeas.udl = newmeas.nom + _cdbl(If(objP.usl_dia > 0, fields(objP.usl_dia), ""), 0.0)
+                                        newmeas.ldl = newmeas.nom + _cdbl(If(objP.lsl_dia > 0, fields(objP.lsl_dia), ""), 0.0)
                                         newmeas.Index = permeasind
                                         sortedMeaslist.Add(newmeas)
                                     End If

@@ -18,9 +18,10 @@ Public Class TranslateTests
 
     ''' <summary>
     ''' A data row of sample id, minute and measurement cells, with aux values made from the id.
+    ''' The fixture is a number, which a feature with no nominal column must not take as its nominal.
     ''' </summary>
     Private Shared Function Row(ByVal id As String, ByVal minute As String, ByVal cells As String) As String
-        Return $"F1|{id}|02|12|2026|09|{minute}|30|{id}a|{id}b|{id}c|{id}d|{id}e|{id}f|{id}g|{id}h|OK|{cells}"
+        Return $"7|{id}|02|12|2026|09|{minute}|30|{id}a|{id}b|{id}c|{id}d|{id}e|{id}f|{id}g|{id}h|OK|{cells}"
     End Function
 
     ''' <summary>
