@@ -733,7 +733,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                             ' temp_id 0, from a passed or skipped validation, goes on to export.
                             If temp_id > -2 Then
                                 temp_id = ExportData(SampleArray, snglistvalid, SampleArray(arraycounter).S_SequenceNumber, SampleArray(arraycounter).S_DateTime, defHeader, LogFile, OriginalFileName, ConnString, boolseparatefiles)
-                                If temp_id <= 0 And Not defHeader.IsNominal Then
+                                If temp_id <= 0 And defHeader.IsNominal = 0 Then
                                     SampleArray(arraycounter).ReportSentMessage = " SampleID: [" & sampleid & "] -Data not inserted to database. Possible duplicate file."
                                     SampleArray(arraycounter).Status = temp_id
                                 Else
