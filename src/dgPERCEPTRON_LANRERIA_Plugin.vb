@@ -115,7 +115,6 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
         Dim fields() As String
 
         Dim tok_act As String
-        Dim tok_act_dev As String
         Dim tok_dev As String
         Dim tok_usl As String
         Dim tok_lsl As String
@@ -188,7 +187,6 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
         boolseparatefiles = Convert.ToBoolean(defHeader.defSINGLEOUTFILE)
 
         tok_act = "A"
-        tok_act_dev = "A"
         tok_dev = "D"
         tok_usl = "US"
         tok_lsl = "LS"
@@ -322,7 +320,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
 
                                             'tempmeasarr(0): meas type (A, B)
                                             Select Case tempmeasarr(0).ToUpper
-                                                Case tok_act_dev
+                                                Case tok_act
                                                     Select Case tempmeasarr(2).ToUpper
                                                         Case "X"
                                                             objP.act_x = jj
