@@ -127,9 +127,9 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
 
         Dim boolseparatefiles As Boolean
 
-        Dim sngValidFeatureCount As Integer
-        Dim sngInSpecPercentage As Integer
-        Dim sngProximityCount As Integer
+        Dim intValidFeatureCount As Integer
+        Dim intInSpecCount As Integer
+        Dim intProximityCount As Integer
 
         Dim ixmonth As Integer
         Dim ixyear As Integer
@@ -170,9 +170,9 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
             usenominals = True
         End If
 
-        sngValidFeatureCount = 0
-        sngInSpecPercentage = 0
-        sngProximityCount = 0
+        intValidFeatureCount = 0
+        intInSpecCount = 0
+        intProximityCount = 0
 
         ixpallet = -1
         ixgauge = -1
@@ -630,9 +630,9 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
 
                             If usenominals = False Then
 
-                                sngValidFeatureCount = 0
-                                sngInSpecPercentage = 0
-                                sngProximityCount = 0
+                                intValidFeatureCount = 0
+                                intInSpecCount = 0
+                                intProximityCount = 0
 
                                 For ix = 0 To UBound(snglistvalid)
                                     snglistvalid(ix).valid_featmatch = 0
@@ -644,7 +644,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                         ' "H1_X". Only the first matching reference entry is used.
                                         If snglistvalid(ix).MeasName & "_" & snglistvalid(ix).MeasDir = _ValidMeasArray(iy).MeasName & "_" & _ValidMeasArray(iy).MeasDir Then
                                             snglistvalid(ix).valid_featmatch = 1
-                                            sngValidFeatureCount += 1
+                                            intValidFeatureCount += 1
                                             ' The row's actual is treated as an offset from the
                                             ' reference nominal and is made absolute here. The
                                             ' absolute value is what gets exported. Example:
@@ -654,12 +654,12 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                             snglistvalid(ix).actl += _ValidMeasArray(iy).nom
                                             If Math.Abs(snglistvalid(ix).actl - _ValidMeasArray(iy).nom) < dblActl_RatioLimit Then
                                                 snglistvalid(ix).valid_proximity = 1
-                                                sngProximityCount += 1
+                                                intProximityCount += 1
                                             End If
                                             If snglistvalid(ix).actl <= _ValidMeasArray(iy).udl And _
                                                 snglistvalid(ix).actl >= _ValidMeasArray(iy).ldl Then
                                                 snglistvalid(ix).valid_InSpec = 1
-                                                sngInSpecPercentage += 1
+                                                intInSpecCount += 1
                                             End If
                                             Exit For
                                         End If
@@ -671,12 +671,12 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                 tempind2 = SampleArray(arraycounter).FeaturesRead
                                 ' Percentages are taken over the measurements read in this row.
                                 ' Example: 45 matches out of 50 gives 90.
-                                SampleArray(arraycounter).PercentFeatureMatch = (sngValidFeatureCount / tempind2) * 100
-                                SampleArray(arraycounter).PercentInSpecMatch = (sngInSpecPercentage / tempind2) * 100
-                                SampleArray(arraycounter).PercentProximityMatch = (sngProximityCount / tempind2) * 100
-                                SampleArray(arraycounter).NumFeatureMatch = sngValidFeatureCount
-                                SampleArray(arraycounter).NumProximityMatch = sngProximityCount
-                                SampleArray(arraycounter).NumInSpecMatch = sngInSpecPercentage
+                                SampleArray(arraycounter).PercentFeatureMatch = (intValidFeatureCount / tempind2) * 100
+                                SampleArray(arraycounter).PercentInSpecMatch = (intInSpecCount / tempind2) * 100
+                                SampleArray(arraycounter).PercentProximityMatch = (intProximityCount / tempind2) * 100
+                                SampleArray(arraycounter).NumFeatureMatch = intValidFeatureCount
+                                SampleArray(arraycounter).NumProximityMatch = intProximityCount
+                                SampleArray(arraycounter).NumInSpecMatch = intInSpecCount
 
                                 ruleid = CInt(_ValidationRule_ID)
                                 ' These tests are exclusive. Once the name-match percentage is
