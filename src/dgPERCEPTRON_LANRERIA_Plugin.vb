@@ -99,9 +99,9 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
 
         AddStatusLog("DCSTRANS_PERCEPTRON_LANRERIA_4:v." & strVersion, LogFile)
 
-        Dim dblActl_RatioLimit As Double = 30.0F
-        Dim dblInspectionCountRatio As Double = 80.0F
-        Dim dblInspectionSpecRatio As Double = 80.0F
+        Dim dblProximityLimit As Double = 30.0F
+        Dim dblProximityRatio As Double = 80.0F
+        Dim dblFeatureMatchRatio As Double = 80.0F
         Dim usenominals As Boolean = False
         Dim dblRule_ValidateSpecLimit As Double = 0.0F
         Dim boolnomreported As Boolean = False
@@ -652,7 +652,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                             ' and the proximity test below then compares 0.4
                                             ' against the 30 limit.
                                             snglistvalid(ix).actl += _ValidMeasArray(iy).nom
-                                            If Math.Abs(snglistvalid(ix).actl - _ValidMeasArray(iy).nom) < dblActl_RatioLimit Then
+                                            If Math.Abs(snglistvalid(ix).actl - _ValidMeasArray(iy).nom) < dblProximityLimit Then
                                                 snglistvalid(ix).valid_proximity = 1
                                                 intProximityCount += 1
                                             End If
@@ -683,13 +683,13 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                 ' below its limit, proximity and spec limits are not checked. With
                                 ' rule 2, a low name match therefore sets no failure and also
                                 ' skips the proximity check.
-                                If SampleArray(arraycounter).PercentFeatureMatch < dblInspectionSpecRatio Then
+                                If SampleArray(arraycounter).PercentFeatureMatch < dblFeatureMatchRatio Then
                                     If ruleid = 1 Or ruleid = 3 Then
                                         temp_id = -2
                                         SampleArray(arraycounter).ReportSentMessage = " SampleID: [" & sampleid & "] - Failed MeasName Validation."
                                     End If
 
-                                ElseIf SampleArray(arraycounter).PercentProximityMatch < dblInspectionCountRatio Then
+                                ElseIf SampleArray(arraycounter).PercentProximityMatch < dblProximityRatio Then
                                     If ruleid = 1 Or ruleid = 2 Or _
                                         ruleid = 3 Then
                                         temp_id = -3
