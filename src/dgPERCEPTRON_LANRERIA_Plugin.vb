@@ -201,7 +201,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
         tok_gauge = "GAUGE ID" & vbTab & "JSN"
         tok_pallet = "FIXTURE"
 
-        Dim arPERCEP_DATA_FEATURE_HEADERS As New ArrayList
+        Dim arAuxHeaders As New ArrayList
         Dim headerList As New ArrayList
         Dim arValueList As New ArrayList
         Dim arPERCEP_DATA_FEATURES As New ArrayList
@@ -226,7 +226,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
         Dim boolDataStart As Boolean
         boolDataStart = False
         Try
-            arPERCEP_DATA_FEATURE_HEADERS.Clear()
+            arAuxHeaders.Clear()
 
             Using srInputFile As StreamReader = New StreamReader(FileName)
                 Do While srInputFile.EndOfStream = False
@@ -282,7 +282,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                 For jj = ixseconds + 1 To MeasLabelStart - 1
                                     cnt += 1
                                     headerList.Add(fields(jj).Trim)
-                                    arPERCEP_DATA_FEATURE_HEADERS.Add(fields(jj))
+                                    arAuxHeaders.Add(fields(jj))
 
                                     If cnt >= 10 Then
                                         Exit For
@@ -414,7 +414,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                 ElseIf arFeatureDefNames(0) = Nothing Then
                     'no data to process, return
                     Exit Function
-                ElseIf arPERCEP_DATA_FEATURE_HEADERS.Count < 8 Then
+                ElseIf arAuxHeaders.Count < 8 Then
                     'less than 8 headers, invalid perceptron transformation
                     Exit Function
                 End If
@@ -724,7 +724,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                             Next
 
                             ' Every sample references this same header list instance.
-                            SampleArray(arraycounter).S_LIST_AUX_HEADERS = arPERCEP_DATA_FEATURE_HEADERS
+                            SampleArray(arraycounter).S_LIST_AUX_HEADERS = arAuxHeaders
                             SampleArray(arraycounter).S_LIST_AUX_VALUES = New ArrayList(arValueList)
 
                             ' Statuses -2 to -4 from validation skip the database and CSV exports.
