@@ -144,17 +144,15 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
         Dim TextChunk As String
         Dim jj As Integer
         Dim iy, ix As Integer
-        Dim strSamptime As String
         Dim SampleTime As Date
         Dim objP As PERCEP_DATA_FEAT_obj
         Dim newmeas As meas_with_index
-        Dim tempSTR As String
 
         Dim snglistvalid() As Dcs_DataPullSessionInfo.MEASTYPE
         Dim sortedMeaslist As List(Of meas_with_index)
         Dim ruleid As Integer
 
-        Dim permeasind, tempind1, tempind2, tempind3 As Integer
+        Dim permeasind, tempind1, tempind2 As Integer
         Dim cnt As Integer
 
         Dim LastMeasNameHdr As String
@@ -420,7 +418,6 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                 End If
 
                 permeasind = -1
-                tempind3 = -1
                 'here's where the table begins
                 If Not srInputFile.EndOfStream Then
                     Do While Not srInputFile.EndOfStream
@@ -455,8 +452,6 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                             fields = TextChunk.Split(datajoinchar)
                             sampleid = fields(ixgauge).Trim
 
-                            strSamptime = fields(ixday).ToString.PadLeft(2, "0") & "/" & fields(ixmonth).ToString.PadLeft(2, "0") & "/" & fields(ixyear).ToString.PadLeft(2, "0") & " " & fields(ixhour).ToString.PadLeft(2, "0") & ":" & fields(ixminute).ToString.PadLeft(2, "0") & ":" & fields(ixseconds).ToString.PadLeft(2, "0")
-
                             ' The date parts convert implicitly from text. A non-numeric or
                             ' out-of-range part throws, and the outer handler then stops reading
                             ' the whole file with status -9 on this sample.
@@ -475,7 +470,6 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
 
                             '----------------------------------------------
                             permeasind = -1
-                            tempind3 = -1
                             sortedMeaslist.Clear()
                             Try
                                 For Each objP In arPERCEP_DATA_FEATURES
@@ -553,7 +547,6 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
                                 ' An error while reading this row's measurement cells, such as
                                 ' a row shorter than the header, goes on to the outer handler,
                                 ' which marks this sample -9 and stops reading.
-                                tempSTR = Err.Description
                                 Throw
                             End Try
 
