@@ -152,7 +152,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
         Dim sortedMeaslist As List(Of meas_with_index)
         Dim ruleid As Integer
 
-        Dim permeasind, tempind1, tempind2 As Integer
+        Dim permeasind, tempind1 As Integer
         Dim cnt As Integer
 
         Dim LastMeasNameHdr As String
@@ -661,17 +661,16 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
 
                                 SampleArray(arraycounter).NumNominals = _ValidMeasArray.Length
 
-                                tempind2 = SampleArray(arraycounter).FeaturesRead
                                 ' Percentages are taken over the measurements read in this row.
                                 ' Example: 45 matches out of 50 gives 90.
-                                SampleArray(arraycounter).PercentFeatureMatch = (intValidFeatureCount / tempind2) * 100
-                                SampleArray(arraycounter).PercentInSpecMatch = (intInSpecCount / tempind2) * 100
-                                SampleArray(arraycounter).PercentProximityMatch = (intProximityCount / tempind2) * 100
+                                SampleArray(arraycounter).PercentFeatureMatch = (intValidFeatureCount / SampleArray(arraycounter).FeaturesRead) * 100
+                                SampleArray(arraycounter).PercentInSpecMatch = (intInSpecCount / SampleArray(arraycounter).FeaturesRead) * 100
+                                SampleArray(arraycounter).PercentProximityMatch = (intProximityCount / SampleArray(arraycounter).FeaturesRead) * 100
                                 SampleArray(arraycounter).NumFeatureMatch = intValidFeatureCount
                                 SampleArray(arraycounter).NumProximityMatch = intProximityCount
                                 SampleArray(arraycounter).NumInSpecMatch = intInSpecCount
 
-                                ruleid = CInt(_ValidationRule_ID)
+                                ruleid = _ValidationRule_ID
                                 ' These tests are exclusive. Once the name-match percentage is
                                 ' below its limit, proximity and spec limits are not checked. With
                                 ' rule 2, a low name match therefore sets no failure and also
