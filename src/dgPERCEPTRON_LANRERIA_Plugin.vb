@@ -72,7 +72,7 @@ Public Class dgPERCEPTRON_LANRERIA_Plugin
     ''' "NODATE" is stored without that prefix and without a timestamp. Any other message is
     ''' prefixed with the current time in MM-dd-yy HH:mm:ss form. Always returns "".
     ''' </summary>
-    Private Function AddStatusLog(ByVal szStatus As String, ByVal logfile As String, Optional ByVal LogLevel As dcs_Stdio.dcsLogLevel = dcs_Stdio.dcsLogLevel.minimal, Optional ByVal overideLevel As dcs_Stdio.dcsLogLevel = dcs_Stdio.dcsLogLevel.minimal) As String
+    Private Function AddStatusLog(ByVal szStatus As String, ByVal logfile As String, Optional ByVal LogLevel As dcs_Stdio.dcsLogLevel = dcs_Stdio.dcsLogLevel.minimal, Optional ByVal overrideLevel As dcs_Stdio.dcsLogLevel = dcs_Stdio.dcsLogLevel.minimal) As String
 
         dcs_Stdio.AddStatusLog(szStatus, logfile, LogLevel)
         If szStatus.StartsWith("NODATE") Then
